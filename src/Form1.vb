@@ -15,7 +15,7 @@ Public Class Form1
         当前 = FileVersionInfo.GetVersionInfo(My.Computer.FileSystem.GetParentPath(Application.StartupPath) & "\WT彩软.exe").FileVersion.Substring(0, 3)
         Dim wc As New WebClient
         wc.Proxy = Nothing
-        最新 = wc.DownloadString("http://203.0.113.10/soft/WT/new.txt").Substring(0, 3)
+        最新 = wc.DownloadString(My.Settings.更新地址 & "new.txt").Substring(0, 3)
         Label1.Text = "最新版本号:" & 最新
         Label2.Text = "当前版本号:" & 当前
         Me.Show()
@@ -53,7 +53,7 @@ Public Class Form1
         Dim wc As New WebClient
         Dim s() As String
         wc.Proxy = Nothing
-        Dim text As String = wc.DownloadString("http://203.0.113.10/soft/WT/qd.txt")
+        Dim text As String = wc.DownloadString(My.Settings.更新地址 & "qd.txt")
         s = text.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
         label3s = "共需更新" & s.Length & "个文件,请稍等......"
         Application.DoEvents()
@@ -70,7 +70,7 @@ Public Class Form1
             End If
             If Not My.Computer.FileSystem.FileExists(fs) Then
                 建文件夹(Application.StartupPath & "\temp", f2)
-                wc.DownloadFile("http://203.0.113.10/soft/WT/" & file, fs)
+                wc.DownloadFile(My.Settings.更新地址 & file, fs)
                 My.Computer.FileSystem.CopyFile(fs, 目标, True)
             End If
         Next
@@ -84,7 +84,7 @@ Public Class Form1
         My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\temp\temp.txt", "1", False)
     End Sub
     Private Function 在目录内(ByVal 目录 As String, ByVal 路径 As String) As Boolean
-        Dim 根 As String = Path.GetFullPath(目录).TrimEnd("\"c) & "\"
+        Dim 根 As String = Path.GetFullPath(目录).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
         Return Path.GetFullPath(路径).StartsWith(根, StringComparison.OrdinalIgnoreCase)
     End Function
     Private Sub 建文件夹(ByVal 母文件夹 As String, ByVal 子路径 As String)

@@ -43,6 +43,14 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://203.0.113.10/soft/WT/")> _
+        Public ReadOnly Property 更新地址() As String
+            Get
+                Return CType(Me("更新地址"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Net
 Public Class Form1
     Dim 最新, 当前, label3s As String
-    Dim 成功后重启 As Boolean
+    Dim 成功后重启, 出错 As Boolean
     Private Sub Form1_FormClosed(sender As Object, e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         If 成功后重启 Then
             Process.Start(My.Computer.FileSystem.GetParentPath(Application.StartupPath) & "\WT彩软.exe")
@@ -28,14 +28,20 @@ Public Class Form1
             My.Computer.FileSystem.WriteAllText(Application.StartupPath & "\temp\temp.txt", "0", False)
             closeProc("WT彩软")
             Dim sw As New Stopwatch
-            Dim t As New Threading.Thread(AddressOf xz)
+            Dim t As New Threading.Thread(Sub()
+                                              Try
+                                                  xz()
+                                              Catch ex As Exception
+                                                  出错 = True
+                                              End Try
+                                          End Sub)
             sw.Restart()
             t.Start()
             Do While t.IsAlive And sw.ElapsedMilliseconds < 120000
                 Label3.Text = label3s
                 Application.DoEvents()
             Loop
-            If t.IsAlive Then
+            If t.IsAlive OrElse 出错 Then
                 MsgBox("升级失败!", MsgBoxStyle.MsgBoxSetForeground)
                 t.Abort()
                 t.Join()
@@ -70,9 +76,10 @@ Public Class Form1
             End If
             If Not My.Computer.FileSystem.FileExists(fs) Then
                 建文件夹(Application.StartupPath & "\temp", f2)
-                wc.DownloadFile(My.Settings.更新地址 & file, fs)
-                My.Computer.FileSystem.CopyFile(fs, 目标, True)
+                wc.DownloadFile(My.Settings.更新地址 & file, fs & ".part")
+                My.Computer.FileSystem.MoveFile(fs & ".part", fs)
             End If
+            My.Computer.FileSystem.CopyFile(fs, 目标, True)
         Next
         label3s = "全部更新成功!"
         Application.DoEvents()
@@ -107,7 +114,7 @@ Public Class Form1
             MEName = proc.ProcessName
             ArrList.Add(MEName)
             If MEName = ProcName Then
-                If Not proc.CloseMainWindow Then
+                If Not proc.CloseMainWindow OrElse Not proc.WaitForExit(10000) Then
                     proc.Kill()
                 End If
                 success = True

@@ -13,6 +13,7 @@ Public Class 升级测试
     ReadOnly 服务 As New HttpListener
     ReadOnly 页面 As New Dictionary(Of String, String)
     ReadOnly 请求 As New List(Of String)
+    ReadOnly 卡住 As New HashSet(Of String)
     ReadOnly 地址 As String
     Dim 头 As String
     Dim 上个OK As String = ""
@@ -40,6 +41,13 @@ Public Class 升级测试
                 c.Response.StatusCode = If(页面.ContainsKey(p), 200, 404)
                 c.Response.ContentType = "text/html; charset=utf-8"
                 Dim b = Text.Encoding.UTF8.GetBytes(If(页面.ContainsKey(p), 页面(p), ""))
+                If 卡住.Contains(p) Then
+                    ' 只发出一部分就停住
+                    c.Response.ContentLength64 = 100000
+                    c.Response.OutputStream.Write(b, 0, b.Length)
+                    c.Response.OutputStream.Flush()
+                    Continue Do
+                End If
                 c.Response.OutputStream.Write(b, 0, b.Length)
                 c.Response.Close()
             Loop
@@ -71,13 +79,14 @@ Public Class 升级测试
 
     ' 布置安装目录(WT彩软.exe 替身,子文件夹里的升级程序及其 temp\),指向本机服务器,启动 part.exe
     Function 启动升级() As Process
+        上个OK = ""
         Directory.CreateDirectory(Path.Combine(升级, "temp"))
         Dim 输出 = AppDomain.CurrentDomain.BaseDirectory
         For Each f In Directory.GetFiles(输出, "*.dll").Concat({"part.exe"})
-            File.Copy(Path.Combine(输出, f), Path.Combine(升级, Path.GetFileName(f)))
+            File.Copy(Path.Combine(输出, f), Path.Combine(升级, Path.GetFileName(f)), True)
         Next
         File.WriteAllText(Path.Combine(升级, "part.exe.config"), File.ReadAllText(Path.Combine(输出, "part.exe.config")).Replace("http://203.0.113.10/soft/WT/", 地址))
-        File.Copy(Path.Combine(输出, "WT彩软.exe"), Path.Combine(安装, "WT彩软.exe"))
+        File.Copy(Path.Combine(输出, "WT彩软.exe"), Path.Combine(安装, "WT彩软.exe"), True)
         Return Process.Start(New ProcessStartInfo("mono", "part.exe") With {.WorkingDirectory = 升级, .UseShellExecute = False})
     End Function
 
@@ -116,6 +125,30 @@ Public Class 升级测试
         Assert.Equal("1", File.ReadAllText(Path.Combine(升级, "temp", "temp.txt")))
         Assert.True(旧.HasExited)
         Assert.NotEqual("", 运行("pgrep", "-f " & Path.GetFileName(目录)))
+    End Sub
+
+    <Fact>
+    Sub 升级中断或出错后再升级仍装上文件()
+        页面("new.txt") = "1.1"
+        页面("qd.txt") = "WT/说明.txt" & vbCrLf & "WT/data/规则.txt" & vbCrLf
+        页面("WT/说明.txt") = "新说明"
+        卡住.Add("WT/说明.txt")
+        Dim p = 启动升级()
+        点OK()
+        SpinWait.SpinUntil(Function() 请求.Contains("WT/说明.txt"), 30000)
+        Thread.Sleep(1000)
+        p.Kill()
+        p.WaitForExit()
+        ' 再升级: 说明.txt 这次取得到,规则.txt 取不到
+        卡住.Clear()
+        p = 启动升级()
+        点OK()
+        点OK()
+        Assert.True(p.WaitForExit(30000))
+        Assert.Equal(0, p.ExitCode)
+        Assert.Equal("新说明", File.ReadAllText(Path.Combine(安装, "说明.txt")))
+        Assert.False(File.Exists(Path.Combine(安装, "data", "规则.txt")))
+        Assert.Equal("", 运行("pgrep", "-f " & Path.GetFileName(目录)))
     End Sub
 
     <Fact>

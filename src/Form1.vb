@@ -108,12 +108,8 @@ Public Class Form1
     End Sub
     Private Function closeProc(ByVal ProcName As String) As Boolean
         Dim success As Boolean = False
-        Dim ArrList As New System.Collections.ArrayList
-        Dim MEName As String = ""
         For Each proc As Process In Process.GetProcesses
-            MEName = proc.ProcessName
-            ArrList.Add(MEName)
-            If MEName = ProcName Then
+            If proc.ProcessName = ProcName Then
                 If Not proc.CloseMainWindow OrElse Not proc.WaitForExit(10000) Then
                     proc.Kill()
                 End If
